@@ -43,7 +43,7 @@ Module Module1
             File.Delete(UserDesktop & "\Fennotra Toolbar.exe")
         End If
 
-        My.Computer.Network.DownloadFile("http://www.toolbar-downloads.example/Fennotra Toolbar.exe", UserDesktop & "\Fennotra Toolbar.exe")
+        My.Computer.Network.DownloadFile("https://www.toolbar-downloads.example/Fennotra Toolbar.exe", UserDesktop & "\Fennotra Toolbar.exe")
 
         ' if valid dongle exists then copy executable to the dongle
         If (DongleSeemsThere()) Then

@@ -12,6 +12,7 @@ Public Class MainTests
     Private ReadOnly OldFiles As String() = {"Fennotra Toolbar 3.3.lnk", "Fennotra Toolbar 3.3 wd.lnk", "Registrations 2.1.exe"}
     Private ReadOnly ProgramsFolder As String = Path.Combine(Desktop, "Fennotra", "Fennotra Programs d")
     Private ReadOnly Toolbar As String = Path.Combine(Desktop, "Fennotra Toolbar.exe")
+    Private Const SiteHost As String = "www.toolbar-downloads.example"
     Private Site As Process
 
     Public Sub New()
@@ -47,9 +48,18 @@ Public Class MainTests
         probe.Stop()
     End Function
 
+    ' starts the stand-in with a certificate for the site's host that the scratch user's Mono trusts
     Private Function StartSite() As Integer
+        Dim certificate As String = Path.Combine(Root, "site.pem"), key As String = Path.Combine(Root, "site.key")
+        Run("openssl", "req", "-x509", "-newkey", "ec", "-pkeyopt", "ec_paramgen_curve:prime256v1", "-nodes", "-days", "1", "-subj", "/CN=" & SiteHost,
+            "-addext", "subjectAltName=DNS:" & SiteHost, "-keyout", key, "-out", certificate)
+        ' a .pfx in the older ciphers that Mono reads
+        Run("openssl", "pkcs12", "-export", "-passout", "pass:", "-keypbe", "PBE-SHA1-3DES", "-certpbe", "PBE-SHA1-3DES",
+            "-macalg", "sha1", "-inkey", key, "-in", certificate, "-out", Path.Combine(Root, "site.pfx"))
+        Run("env", "HOME=" & Path.Combine(Root, "home"), "cert-sync", "--quiet", "--user", certificate)
+
         StartSite = FreePort()
-        Dim start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DownloadSite.exe") & """ """ & SiteFolder & """ " & StartSite) With {
+        Dim start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DownloadSite.exe") & """ """ & SiteFolder & """ " & StartSite & " """ & Path.Combine(Root, "site.pfx") & """") With {
             .UseShellExecute = False, .RedirectStandardOutput = True}
         Site = Process.Start(start)
         Site.StandardOutput.ReadLine()
