@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Management
 
 Module Module1
-    ' - Main -
 
     Sub Main()
         On Error Resume Next
@@ -64,7 +63,6 @@ Module Module1
     End Sub
 
 
-    ' - getDriveHarf -
     Public Function getDriveHarf() As String
 
         Dim drives As IO.DriveInfo
@@ -86,7 +84,6 @@ Module Module1
     Dim driveHarf As String = getDriveHarf()
 
 
-    ' - DongleSeemsThere -
     Dim NumDongle As String = String.Empty
     Dim CodeClient As String = String.Empty
 
@@ -147,7 +144,6 @@ Module Module1
 
     End Function
 
-    ' -- GetSerialNumber --
     Public Function GetSerialNumber(ByVal DriveLetter As String) As String
         Try
 
