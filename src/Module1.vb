@@ -34,7 +34,7 @@ Module Module1
         End If
 
         ' delete the programs folder on the desktop
-        If (Directory.Exists(UserDesktop + "\Fennotra\Fennotra Programs d")) Then Directory.Delete((UserDesktop + "\Fennotra\Fennotra Programs d"), True)
+        If (Directory.Exists(UserDesktop + "\Fennotra\Fennotra Programs d")) Then Directory.Delete(UserDesktop + "\Fennotra\Fennotra Programs d", True)
 
         ' download newest version
         ' delete previous download
@@ -51,13 +51,13 @@ Module Module1
             If Directory.Exists(driveHarf & ":\Fennotra Programs wd\Fennotra Toolbar 3.3") Then Directory.Delete(driveHarf & ":\Fennotra Programs wd\Fennotra Toolbar 3.3", True)
 
             ' delete registration file
-            If (File.Exists((driveHarf + ":\Fennotra Programs wd\Registrations 2.1.exe"))) Then
+            If (File.Exists(driveHarf + ":\Fennotra Programs wd\Registrations 2.1.exe")) Then
                 File.Delete(driveHarf + ":\Fennotra Programs wd\Registrations 2.1.exe")
             End If
 
             ' copy toolbar executable over (if file exists, otherwise skip)
             If File.Exists(UserDesktop + "\Fennotra Toolbar.exe") Then
-                File.Copy((UserDesktop + "\Fennotra Toolbar.exe"), (driveHarf + ":\Fennotra Programs wd\Fennotra Toolbar.exe"), True)
+                File.Copy(UserDesktop + "\Fennotra Toolbar.exe", driveHarf + ":\Fennotra Programs wd\Fennotra Toolbar.exe", True)
             End If
         End If
     End Sub
