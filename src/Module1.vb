@@ -65,12 +65,12 @@ Module Module1
 
     Public Function getDriveHarf() As String
 
-        Dim drives As IO.DriveInfo
+        Dim drive As IO.DriveInfo
         Dim drive_letter As String = String.Empty
 
-        For Each drives In My.Computer.FileSystem.Drives
-            If drives.DriveType = IO.DriveType.Removable Then
-                drive_letter = Microsoft.VisualBasic.Left(drives.Name.ToString, 1)
+        For Each drive In My.Computer.FileSystem.Drives
+            If drive.DriveType = IO.DriveType.Removable Then
+                drive_letter = Microsoft.VisualBasic.Left(drive.Name, 1)
 
                 If File.Exists(drive_letter & ":\Fennotra Dongle\Do NOT Open.txt") Then
                     getDriveHarf = drive_letter
